@@ -108,9 +108,8 @@ Module Module1
             End If
 
             ' The whole line is tested first, so lines with no full-width character are copied
-            ' unchanged. A one-character line is also copied unchanged, even when that character
-            ' is full-width.
-            If Len(strChar) > 1 And IsZenkaku(strChar) = True Then
+            ' unchanged.
+            If Len(strChar) > 0 And IsZenkaku(strChar) = True Then
                 ' Inserts SO before the first character of each full-width run and SI after its
                 ' last. With /SOSI={} the line "ab漢字c" becomes "ab{漢字}c".
                 For j = 1 To Len(strChar)

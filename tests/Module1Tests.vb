@@ -60,7 +60,7 @@ Public Class Module1Tests
 
     <Theory>
     <InlineData("abc" & vbCrLf & "ｱｲ" & vbCrLf, "abc" & vbCrLf & "ｱｲ" & vbCrLf, "/SOSI={}")>
-    <InlineData("a漢" & vbCrLf & "漢字" & vbCrLf, "a{漢}" & vbCrLf & "{漢字}" & vbCrLf, "/SOSI={}")>
+    <InlineData("a漢" & vbCrLf & "漢" & vbCrLf, "a{漢}" & vbCrLf & "{漢}" & vbCrLf, "/SOSI={}")>
     <InlineData("漢a", "{漢}a" & vbCrLf, "/SOSI={}")>
     <InlineData("a漢b" & vbCrLf, "ax漢 b" & vbCrLf, "/SOSI=x")>
     <InlineData("a漢b" & vbCrLf, "a 漢 b" & vbCrLf)>
