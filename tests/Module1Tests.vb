@@ -48,6 +48,8 @@ Public Class Module1Tests
     Public Sub PrintsVersion()
         Dim output = Run("/v")
         Assert.Contains("INSSOSI バージョン 1.0.0.0", output)
+        Assert.Contains("INSSOSI Copyright © 2026", output)
+        Assert.Contains("テキストファイルにシフトコードに代わる文字を挿入します。", output)
     End Sub
 
     <Theory>
