@@ -7,8 +7,8 @@ Module Module1
 
     Sub Main(ByVal strParms() As String)
         ' Both markers default to a single space when /SOSI is not given.
-        Dim strSOSI As String = Space(1)
-        Dim strSIIN As String = Space(1)
+        Dim strShiftOut As String = Space(1)
+        Dim strShiftIn As String = Space(1)
         Dim strFileName As String
         Dim strParm As String
 
@@ -54,12 +54,12 @@ Module Module1
             If StrConv(Left(strParm, 6), VbStrConv.Uppercase) = "/SOSI=" Then
                 If Len(strParm) = 7 Then
                     ' With one character, only SO is set and SI stays a space.
-                    strSOSI = Right(strParm, 1)
+                    strShiftOut = Right(strParm, 1)
                 ElseIf Len(strParm) = 8 Then
                     ' With two characters, the first is the SO marker and the second is the SI
                     ' marker. "/SOSI={}" gives "{" and "}".
-                    strSOSI = Left(Right(strParm, 2), 1)
-                    strSIIN = Right(strParm, 1)
+                    strShiftOut = Left(Right(strParm, 2), 1)
+                    strShiftIn = Right(strParm, 1)
                 Else
                     Console.WriteLine("パラメーターの形式が誤っています - " & Right(strParm, Len(strParm) - 6))
                     Return
@@ -116,16 +116,16 @@ Module Module1
 
                     If j = 1 Then
                         If IsZenkaku(Mid$(strChar, j, 1)) = True Then
-                            strLine = strLine & strSOSI & Mid$(strChar, j, 1)
+                            strLine = strLine & strShiftOut & Mid$(strChar, j, 1)
                         Else
                             strLine = strLine & Mid$(strChar, j, 1)
                         End If
 
                     ElseIf IsZenkaku(Mid$(strChar, j - 1, 1)) = False And IsZenkaku(Mid$(strChar, j, 1)) = True Then
-                        strLine = strLine & strSOSI & Mid$(strChar, j, 1)
+                        strLine = strLine & strShiftOut & Mid$(strChar, j, 1)
 
                     ElseIf IsZenkaku(Mid$(strChar, j - 1, 1)) = True And IsZenkaku(Mid$(strChar, j, 1)) = False Then
-                        strLine = strLine & strSIIN & Mid$(strChar, j, 1)
+                        strLine = strLine & strShiftIn & Mid$(strChar, j, 1)
 
                     Else
                         strLine = strLine & Mid$(strChar, j, 1)
@@ -135,7 +135,7 @@ Module Module1
                     ' matching SI.
                     If j = Len(strChar) Then
                         If IsZenkaku(Mid$(strChar, j, 1)) = True Then
-                            strLine = strLine & strSIIN
+                            strLine = strLine & strShiftIn
                         End If
                     End If
 
