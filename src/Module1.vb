@@ -12,10 +12,10 @@ Module Module1
         Dim strFileName As String
         Dim strParm As String
 
-        Dim strChar As String
+        Dim strLine As String
         Dim strBuffer As String
         Dim strLines() As String
-        Dim strLine As String
+        Dim strOutput As String
         Dim blnSjis As Boolean = False
 
         Dim rFs As StreamReader
@@ -96,53 +96,53 @@ Module Module1
         ' Only CRLF separates lines. A file with bare LF endings is treated as one line, and every
         ' output line gets CRLF.
         strLines = Split(strBuffer, vbCrLf)
-        strLine = String.Empty
+        strOutput = String.Empty
 
         For i = 0 To UBound(strLines)
-            strChar = strLines(i)
+            strLine = strLines(i)
 
             ' Split leaves an empty last element when the file ends in CRLF. Skipping it keeps the
             ' rewrite from adding an extra blank line.
-            If i = UBound(strLines) AndAlso strChar = String.Empty Then
+            If i = UBound(strLines) AndAlso strLine = String.Empty Then
                 Exit For
             End If
 
             ' The whole line is tested first, so lines with no full-width character are copied
             ' unchanged.
-            If Len(strChar) > 0 And IsZenkaku(strChar) = True Then
+            If Len(strLine) > 0 And IsZenkaku(strLine) = True Then
                 ' Inserts SO before the first character of each full-width run and SI after its
                 ' last. With /SOSI={} the line "ab漢字c" becomes "ab{漢字}c".
-                For j = 1 To Len(strChar)
+                For j = 1 To Len(strLine)
 
                     If j = 1 Then
-                        If IsZenkaku(Mid$(strChar, j, 1)) = True Then
-                            strLine = strLine & strShiftOut & Mid$(strChar, j, 1)
+                        If IsZenkaku(Mid$(strLine, j, 1)) = True Then
+                            strOutput = strOutput & strShiftOut & Mid$(strLine, j, 1)
                         Else
-                            strLine = strLine & Mid$(strChar, j, 1)
+                            strOutput = strOutput & Mid$(strLine, j, 1)
                         End If
 
-                    ElseIf IsZenkaku(Mid$(strChar, j - 1, 1)) = False And IsZenkaku(Mid$(strChar, j, 1)) = True Then
-                        strLine = strLine & strShiftOut & Mid$(strChar, j, 1)
+                    ElseIf IsZenkaku(Mid$(strLine, j - 1, 1)) = False And IsZenkaku(Mid$(strLine, j, 1)) = True Then
+                        strOutput = strOutput & strShiftOut & Mid$(strLine, j, 1)
 
-                    ElseIf IsZenkaku(Mid$(strChar, j - 1, 1)) = True And IsZenkaku(Mid$(strChar, j, 1)) = False Then
-                        strLine = strLine & strShiftIn & Mid$(strChar, j, 1)
+                    ElseIf IsZenkaku(Mid$(strLine, j - 1, 1)) = True And IsZenkaku(Mid$(strLine, j, 1)) = False Then
+                        strOutput = strOutput & strShiftIn & Mid$(strLine, j, 1)
 
                     Else
-                        strLine = strLine & Mid$(strChar, j, 1)
+                        strOutput = strOutput & Mid$(strLine, j, 1)
                     End If
 
                     ' Closes a run that reaches the end of the line, so every SO in a line has a
                     ' matching SI.
-                    If j = Len(strChar) Then
-                        If IsZenkaku(Mid$(strChar, j, 1)) = True Then
-                            strLine = strLine & strShiftIn
+                    If j = Len(strLine) Then
+                        If IsZenkaku(Mid$(strLine, j, 1)) = True Then
+                            strOutput = strOutput & strShiftIn
                         End If
                     End If
 
                 Next j
-                strLine = strLine & vbCrLf
+                strOutput = strOutput & vbCrLf
             Else
-                strLine = strLine & strChar & vbCrLf
+                strOutput = strOutput & strLine & vbCrLf
             End If
         Next i
 
@@ -155,7 +155,7 @@ Module Module1
             sw = New StreamWriter(strFileName, False)
         End If
 
-        sw.Write(strLine)
+        sw.Write(strOutput)
         sw.Close()
     End Sub
 
