@@ -18,7 +18,7 @@ Module Module1
         Dim strOutput As String
         Dim blnSjis As Boolean = False
 
-        Dim rFs As StreamReader
+        Dim sr As StreamReader
         Dim sw As StreamWriter
         Dim i As Integer
         Dim j As Integer
@@ -81,15 +81,15 @@ Module Module1
             Return
         Else
             If blnSjis = True Then
-                rFs = New StreamReader(strFileName, Encoding.GetEncoding("shift_jis"))
-                strBuffer = rFs.ReadToEnd
-                rFs.Close()
+                sr = New StreamReader(strFileName, Encoding.GetEncoding("shift_jis"))
+                strBuffer = sr.ReadToEnd
+                sr.Close()
             Else
                 ' Without /SJIS the reader defaults to UTF-8, and a byte order mark, if present,
                 ' selects the encoding.
-                rFs = New StreamReader(strFileName)
-                strBuffer = rFs.ReadToEnd
-                rFs.Close()
+                sr = New StreamReader(strFileName)
+                strBuffer = sr.ReadToEnd
+                sr.Close()
             End If
         End If
 
